@@ -110,7 +110,7 @@ Friend NotInheritable Class InstallerHandoff
             ' share one fingerprint.
             Dim hash = sha.ComputeHash(Encoding.UTF8.GetBytes(value.Trim().ToUpperInvariant()))
             ' Keeps the first 24 hex characters, which are 96 of the 256 hash bits.
-            Return Convert.ToHexString(hash).Substring(0, 24)
+            Return BitConverter.ToString(hash).Replace("-", "").Substring(0, 24)
         End Using
     End Function
 

@@ -157,7 +157,7 @@ Public Class LicenseApiClient
                 Using content As New FormUrlEncodedContent(fields)
                     ' ConfigureAwait(False) keeps continuations off the Windows Forms UI thread.
                     Using response = Await _http.PostAsync(url, content, cts.Token).ConfigureAwait(False)
-                        Dim body = Await response.Content.ReadAsStringAsync(cts.Token).ConfigureAwait(False)
+                        Dim body = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
                         Return ParseResponse(response.IsSuccessStatusCode, CInt(response.StatusCode), body)
                     End Using
                 End Using

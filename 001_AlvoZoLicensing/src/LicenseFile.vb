@@ -43,7 +43,9 @@ Public NotInheritable Class LicenseFile
             Dim signatureBytes = Convert.FromBase64String(envelope.Signature)
             Dim signatureOk As Boolean
             Using rsaKey = RSA.Create()
-                rsaKey.ImportFromPem(publicKeyPem)
+                rsaKey.ImportParameters(Org.BouncyCastle.Security.DotNetUtilities.ToRSAParameters(CType(
+                    New Org.BouncyCastle.OpenSsl.PemReader(New StringReader(publicKeyPem)).ReadObject(),
+                    Org.BouncyCastle.Crypto.Parameters.RsaKeyParameters)))
                 signatureOk = rsaKey.VerifyData(payloadBytes, signatureBytes,
                     HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
             End Using

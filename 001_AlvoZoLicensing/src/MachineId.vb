@@ -32,8 +32,8 @@ Public NotInheritable Class MachineId
         Using sha = SHA256.Create()
             ' Trimming and upper-casing make the id independent of the GUID's case and
             ' spacing. The result is 64 uppercase hex characters.
-            _cached = Convert.ToHexString(sha.ComputeHash(
-                Encoding.UTF8.GetBytes("AlvoZo|" & raw.Trim().ToUpperInvariant())))
+            _cached = BitConverter.ToString(sha.ComputeHash(
+                Encoding.UTF8.GetBytes("AlvoZo|" & raw.Trim().ToUpperInvariant()))).Replace("-", "")
         End Using
         Return _cached
     End Function

@@ -46,7 +46,7 @@ Public NotInheritable Class OfflineActivation
         Dim payload = "c2w-deact|" & license.LicenseKey & "|" & license.MachineId & "|" & license.ActivatedOn
         Using sha = SHA256.Create()
             ' The first 16 hex characters are the first 8 bytes of the hash, in uppercase.
-            Dim hex = Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(payload))).Substring(0, 16)
+            Dim hex = BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(payload))).Replace("-", "").Substring(0, 16)
             ' For example, "1A2B3C4D5E6F7A8B" becomes "1A2B-3C4D-5E6F-7A8B".
             Return hex.Substring(0, 4) & "-" & hex.Substring(4, 4) & "-" &
                    hex.Substring(8, 4) & "-" & hex.Substring(12, 4)
