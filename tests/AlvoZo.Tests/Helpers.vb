@@ -196,13 +196,13 @@ Friend Module Ui
                End Function
     End Function
 
-    ''' <summary>A step on a message box: its text is checked, then the button is pressed.</summary>
-    Public Function OnMessage(check As Action(Of String), Optional button As String = "OK") As Func(Of Form, Boolean)
+    ''' <summary>A step on a message box: its text is checked, then OK is pressed.</summary>
+    Public Function OnMessage(check As Action(Of String)) As Func(Of Form, Boolean)
         Return Function(f)
                    Dim textField = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                    If textField Is Nothing Then Return False
                    check(CStr(textField.GetValue(f)))
-                   f.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = button).PerformClick()
+                   f.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "OK").PerformClick()
                    Return True
                End Function
     End Function
@@ -210,11 +210,12 @@ Friend Module Ui
     ''' <summary>A step on a Mono file dialog: types the file name and presses Open / Save.</summary>
     Public Function OnFileDialog(fileName As String) As Func(Of Form, Boolean)
         Return Function(f)
-                   Dim nameBox = Find(Of Control)(f).OfType(Of ComboBox)().FirstOrDefault(
+                   Dim nameBox = AllControls(f).OfType(Of ComboBox)().FirstOrDefault(
                        Function(c) c.DropDownStyle = ComboBoxStyle.DropDown AndAlso c.GetType() Is GetType(ComboBox))
                    If nameBox Is Nothing OrElse TypeOf f Is ActivationForm Then Return False
                    nameBox.Text = fileName
-                   Later(f.AcceptButton, AddressOf f.AcceptButton.PerformClick)
+                   Dim accept = CType(f.AcceptButton, Button)
+                   Later(accept, AddressOf accept.PerformClick)
                    Return True
                End Function
     End Function
@@ -223,8 +224,8 @@ Friend Module Ui
     ''' Does the work from the message loop, after the tick: a dialog that it opens would otherwise
     ''' run inside the tick, and the timer would not tick again until it closed.
     ''' </summary>
-    Public Sub Later(control As Object, work As MethodInvoker)
-        CType(control, Control).BeginInvoke(work)
+    Public Sub Later(control As Control, work As MethodInvoker)
+        control.BeginInvoke(work)
     End Sub
 
     ''' <summary>Closes the activation window with its Close / Continue trial button.</summary>
@@ -236,8 +237,8 @@ Friend Module Ui
         Return CType(form.Controls.Find(name, True).Single(), TControl)
     End Function
 
-    Private Function Find(Of TControl As Control)(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Find(Of TControl)(c)))
+    Private Function AllControls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
     End Function
 
     ''' <summary>
