@@ -59,9 +59,10 @@ Friend NotInheritable Class InstallerHandoff
                     Using key = lm.OpenSubKey(config.InstallerRegistryPath, True)
                         If key Is Nothing Then Continue For
                         For Each valueName In {"PendingLicenseKey", "PendingLicenseFile"}
-                            ' A value is deleted only while it still matches the consumed one,
-                            ' ignoring case. A different pending value written later is kept.
-                            If String.Equals(TryCast(key.GetValue(valueName), String), value,
+                            ' A value is deleted only while it still matches the consumed one
+                            ' (trimmed and unquoted, as handed out), ignoring case. A different
+                            ' pending value written later is kept.
+                            If String.Equals(TryCast(key.GetValue(valueName), String)?.Trim().Trim(""""c), value,
                                              StringComparison.OrdinalIgnoreCase) Then
                                 key.DeleteValue(valueName, False)
                             End If

@@ -72,6 +72,7 @@ Public Class InstallerHandoffTests
                 Assert.False(StartUp(nextStart, status, closeText))
                 Assert.Equal("The license file given to the installer (" & Path.GetFileName(missing) &
                              ") could not be used: This is not a AlvoZo license file.", nextStart.InstallerKeyProblem)
+                Assert.Null(p.Handoff("PendingLicenseFile"))
                 Dim third As New LicenseManager(p.Config)
                 StartUp(third, status, closeText)
                 Assert.Null(third.InstallerKeyProblem)
