@@ -308,10 +308,12 @@ Public Class LicenseManager
     ''' </remarks>
     Public Function EnsureLicensed(owner As Windows.Forms.IWin32Window, ByRef message As String) As Boolean
         ' Already validated in this session: no dialog should appear again.
-        If _validThisSession.Contains(Config.ProductCode) Then
-            message = Nothing
-            Return True
-        End If
+        SyncLock _validThisSession
+            If _validThisSession.Contains(Config.ProductCode) Then
+                message = Nothing
+                Return True
+            End If
+        End SyncLock
 
         Dim status = CheckLicense()
 
