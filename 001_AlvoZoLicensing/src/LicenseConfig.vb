@@ -5,7 +5,7 @@
 ''' </summary>
 Public Class LicenseConfig
 
-    ''' <summary>Public key that verifies the signature on <c>.c2wlicense</c>
+    ''' <summary>Public key that verifies the signature on <c>.c2wlic</c>
     ''' files. Embedded so the app does not need to read the PEM from disk.</summary>
     Public Const DefaultPublicKeyPem As String =
         "-----BEGIN PUBLIC KEY-----" & vbLf &
