@@ -37,15 +37,20 @@ Friend NotInheritable Class TestProduct
         End Get
     End Property
 
-    ''' <summary>The offline trial's registry key or file (LocalTrial.RegPath / FilePath).</summary>
-    Public Function TrialPath(name As String) As String
+    ''' <summary>Calls one of LocalTrial's private shared members with one argument.</summary>
+    Private Shared Function CallLocalTrial(name As String, argument As Object) As String
         Dim trial = GetType(LicenseManager).Assembly.GetType("AlvoZo.Licensing.LocalTrial")
-        Return CStr(trial.GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {Config}))
+        Return CStr(trial.GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {argument}))
     End Function
 
-    ''' <summary>A trial start as LocalTrial stores it: base64 of the XOR'd ticks.</summary>
+    ''' <summary>The offline trial's registry key or file (LocalTrial.RegPath / FilePath).</summary>
+    Public Function TrialPath(name As String) As String
+        Return CallLocalTrial(name, Config)
+    End Function
+
+    ''' <summary>A trial start as LocalTrial stores it (LocalTrial.Encode).</summary>
     Public Shared Function TrialMark(started As DateTimeOffset) As String
-        Return Convert.ToBase64String(BitConverter.GetBytes(started.UtcTicks Xor &H3C5A3C5A3C5A3C5AL))
+        Return CallLocalTrial("Encode", started)
     End Function
 
     Public Sub SetTrial(registryStart As DateTimeOffset, fileStart As DateTimeOffset)
