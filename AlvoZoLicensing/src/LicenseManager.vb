@@ -681,11 +681,9 @@ Public Class LicenseManager
         k = Regex.Replace(k, "-{2,}", "-").Trim("-"c)
         Dim parts = k.Split("-"c)
         If parts.Length = 5 Then
-            Dim j = 1
-            Do While j <= 4
+            For j = 1 To 4
                 parts(j) = parts(j).Replace("O"c, "0"c).Replace("I"c, "1"c).Replace("L"c, "1"c)
-                j += 1
-            Loop
+            Next
             k = String.Join("-", parts)
         End If
         Return k
