@@ -38,8 +38,8 @@ Public Class ActivationForm
         If Not manager.Config.ShowTransferOptions Then
             Dim removed = grpTransfer.Height + 8
             grpTransfer.Visible = False
-            With lblBusy : .Top -= removed : End With
-            With btnClose : .Top -= removed : End With
+            lblBusy.Top -= removed
+            btnClose.Top -= removed
             ClientSize = New Size(ClientSize.Width, ClientSize.Height - removed)
         End If
 
@@ -341,7 +341,7 @@ Public Class ActivationForm
 
     Private Sub btnClose_Click(sender As Object, e As EventArgs) Handles btnClose.Click
         ' Cancel is returned only when nothing was activated and continuing is not allowed.
-        DialogResult = If(_activated, DialogResult.OK, If(_allowContinue, DialogResult.OK, DialogResult.Cancel))
+        DialogResult = If(_activated OrElse _allowContinue, DialogResult.OK, DialogResult.Cancel)
         Close()
     End Sub
 End Class
