@@ -53,8 +53,7 @@ Friend NotInheritable Class InstallerHandoff
         Try
             ' A 32-bit installer writes through the WOW6432Node redirect and a 64-bit one does
             ' not, so both views are cleared.
-            Dim views = {RegistryView.Registry64, RegistryView.Registry32}
-            For Each view In views
+            For Each view In {RegistryView.Registry64, RegistryView.Registry32}
                 Using lm = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, view)
                     Using key = lm.OpenSubKey(config.InstallerRegistryPath, True)
                         If key Is Nothing Then Continue For
@@ -90,8 +89,7 @@ Friend NotInheritable Class InstallerHandoff
 
     Private Shared Function ReadMachineValue(config As LicenseConfig, name As String) As String
         ' The 64-bit view wins when both views hold a non-blank value.
-        Dim views = {RegistryView.Registry64, RegistryView.Registry32}
-        For Each view In views
+        For Each view In {RegistryView.Registry64, RegistryView.Registry32}
             Try
                 Using lm = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, view)
                     Using key = lm.OpenSubKey(config.InstallerRegistryPath, False)
