@@ -231,7 +231,7 @@ Public Class ActivationForm
             dialog.Title = "Save activation request"
             dialog.Filter = "Activation request (*.c2wreq)|*.c2wreq"
             ' The default file name is the upper-cased product code plus this machine's name.
-            dialog.FileName = _manager.Config.ProductCode.ToUpperInvariant() & "-" & MachineId.GetMachineName() & ".c2wreq"
+            dialog.FileName = _manager.Config.ProductCode.ToUpperInvariant() & "-" & MachineId.GetMachineName() & OfflineActivation.RequestExtension
             dialog.OverwritePrompt = True
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             Dim result = _manager.SaveOfflineRequest(key, dialog.FileName)
