@@ -306,7 +306,7 @@ Public Class LicenseManager
     ''' Returns True if the program can run with a valid license (new
     ''' format, legacy or trial); False if the user must still enter a key.
     ''' </remarks>
-    Public Function EnsureLicensed(owner As Windows.Forms.IWin32Window, ByRef message As String) As Boolean
+    Public Function EnsureLicensed(owner As IWin32Window, ByRef message As String) As Boolean
         ' Already validated in this session: no dialog should appear again.
         SyncLock _validThisSession
             If _validThisSession.Contains(Config.ProductCode) Then
@@ -461,7 +461,7 @@ Public Class LicenseManager
         Optional status As LicenseStatus = Nothing, Optional allowContinue As Boolean = True) As Boolean
 
         Using form As New ActivationForm(Me, If(status, DisplayStatus()), allowContinue)
-            Return If(owner Is Nothing, form.ShowDialog(), form.ShowDialog(owner)) = Windows.Forms.DialogResult.OK
+            Return If(owner Is Nothing, form.ShowDialog(), form.ShowDialog(owner)) = DialogResult.OK
         End Using
     End Function
 
