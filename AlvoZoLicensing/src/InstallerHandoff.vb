@@ -27,9 +27,11 @@ Friend NotInheritable Class InstallerHandoff
 
     Public Shared Function GetPendingFile(config As LicenseConfig) As String
         Dim value = ReadMachineValue(config, "PendingLicenseFile")
-        If String.IsNullOrWhiteSpace(value) OrElse WasConsumed(config, value.Trim().Trim(""""c)) Then Return Nothing
+        If String.IsNullOrWhiteSpace(value) Then Return Nothing
         ' Removes surrounding double quotes so a quoted path can be opened as a file path.
-        Return value.Trim().Trim(""""c)
+        value = value.Trim().Trim(""""c)
+        If WasConsumed(config, value) Then Return Nothing
+        Return value
     End Function
 
     ''' <summary>
